@@ -9,7 +9,7 @@ Imports Newtonsoft.Json.Linq
 
 Public Class SAFWEBService
 
-	Private URL As String = "https://www.service-provider.example/teenus/liisa/"
+	Private URL As String = My.Settings.URL
 
 
 	''' <summary>
@@ -48,13 +48,11 @@ Public Class SAFWEBService
 	End Sub
 
 	Public Function Check() As Boolean
-
-
+		Return SendRequest("check", eMethod.HEAD) AndAlso ResponseStatusCode = HttpStatusCode.OK
 	End Function
 
 	Public Function LicenseUpdate() As Boolean
-
-
+		Return SendRequest("license/update", eMethod.[GET]) AndAlso ResponseStatusCode = HttpStatusCode.OK
 	End Function
 
 	''' <summary>
@@ -215,8 +213,7 @@ Public Class SAFWEBService
 	End Function
 
 	Public Function EArveldaja_Stats() As Boolean
-
-
+		Return SendRequest("e_arveldaja/stats", eMethod.[GET]) AndAlso ResponseStatusCode = HttpStatusCode.OK
 	End Function
 
 	''' <summary>

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://www.service-provider.example/teenus/liisa/")>  _
+        Public ReadOnly Property URL() As String
+            Get
+                Return CType(Me("URL"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
