@@ -78,7 +78,6 @@ Public Module Program
 					Return Fail("no contract for this dbname and oregno", reply)
 				End If
 				contract("status") = "stopped"
-				contract("cregno") = body("cregno")
 				Return ContractReply(contract, "contract stopped", reply)
 			Case "POST e_arveldaja/notify_contract"
 				body = ReadBody(request)
