@@ -60,7 +60,7 @@ Public Module Program
 				reply = New JObject()
 				For Each c In Contracts.Values
 					Dim status = c("status").ToString()
-					reply(status) = If(reply(status) Is Nothing, 0, CInt(reply(status))) + 1
+					reply(status) = reply.Value(Of Integer)(status) + 1
 				Next
 				Return 200
 			Case "POST e_arveldaja/init_contract"
@@ -69,12 +69,12 @@ Public Module Program
 				contract = New JObject(body)
 				contract("session") = Guid.NewGuid().ToString("N")
 				contract("status") = "pending"
-				Contracts(body("dbname").ToString() & "|" & body("oregno").ToString()) = contract
+				Contracts(KeyOf(body)) = contract
 				Return ContractReply(contract, "contract started", reply)
 			Case "POST e_arveldaja/stop_contract"
 				body = ReadBody(request)
 				If Not HasFields(body, ContractFields.Append("cregno").ToArray(), reply) Then Return 400
-				If Not Contracts.TryGetValue(body("dbname").ToString() & "|" & body("oregno").ToString(), contract) Then
+				If Not Contracts.TryGetValue(KeyOf(body), contract) Then
 					Return Fail("no contract for this dbname and oregno", reply)
 				End If
 				contract("status") = "stopped"
@@ -96,6 +96,11 @@ Public Module Program
 		Using reader As New StreamReader(request.InputStream, Encoding.UTF8)
 			Return JObject.Parse(reader.ReadToEnd())
 		End Using
+	End Function
+
+	''' <summary>Contracts are held by dbname + oregno.</summary>
+	Private Function KeyOf(body As JObject) As String
+		Return body("dbname").ToString() & "|" & body("oregno").ToString()
 	End Function
 
 	Private Function HasFields(body As JObject, names As String(), ByRef reply As JObject) As Boolean
