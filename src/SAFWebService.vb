@@ -247,15 +247,15 @@ Public Class SAFWEBService
 10:		uWebRequest.PreAuthenticate = True
 11:		uWebRequest.Method = Method.ToString
 12:		uWebRequest.ContentLength = 0
-13:		If postData.Length > 0 AndAlso Method = eMethod.POST Then
-14:			byteArray = Encoding.UTF8.GetBytes(postData)
-15:			uWebRequest.ContentLength = byteArray.Length
-16:			Using dataStream As Stream = uWebRequest.GetRequestStream()
-17:				dataStream.Write(byteArray, 0, byteArray.Length)
-18:			End Using
-19:		End If
-20:		tResponseStatusCode = 0
-21:		Try
+		Try
+13:			If postData.Length > 0 AndAlso Method = eMethod.POST Then
+14:				byteArray = Encoding.UTF8.GetBytes(postData)
+15:				uWebRequest.ContentLength = byteArray.Length
+16:				Using dataStream As Stream = uWebRequest.GetRequestStream()
+17:					dataStream.Write(byteArray, 0, byteArray.Length)
+18:				End Using
+19:			End If
+20:			tResponseStatusCode = 0
 22:			Result = False
 23:			uWebResponse = uWebRequest.GetResponse()
 24:			Using Reader As New StreamReader(uWebResponse.GetResponseStream())
@@ -276,6 +276,7 @@ Public Class SAFWEBService
 39:						r.Close()
 40:					End Using
 41:				End If
+				uWebResponse.Close()
 42:			End If
 43:			Result = False
 44:		Catch p
