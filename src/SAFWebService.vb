@@ -228,12 +228,6 @@ Public Class SAFWEBService
 		Dim uWebResponse As HttpWebResponse
 		Dim Result As Boolean
 		Dim byteArray() As Byte
-		' Declared here because the Catch clauses below reuse these variables by name.
-		Dim w As WebException
-		Dim p As ProtocolViolationException
-		Dim o As InvalidOperationException
-		Dim n As NotSupportedException
-		Dim e As Exception
 
 1:		tResponseStatusCode = 0
 2:		tResponseString = ""
@@ -265,7 +259,7 @@ Public Class SAFWEBService
 28:			tResponseStatusCode = uWebResponse.StatusCode
 29:			uWebResponse.Close()
 30:			Result = True
-31:		Catch w
+31:		Catch w As WebException
 32:			uWebResponse = w.Response
 33:			tResponseString = w.Message
 34:			If Not uWebResponse Is Nothing Then
@@ -279,16 +273,16 @@ Public Class SAFWEBService
 				uWebResponse.Close()
 42:			End If
 43:			Result = False
-44:		Catch p
+44:		Catch p As ProtocolViolationException
 45:			tResponseString = p.Message
 46:			Result = False
-47:		Catch o
+47:		Catch o As InvalidOperationException
 48:			tResponseString = o.Message
 49:			Result = False
-50:		Catch n
+50:		Catch n As NotSupportedException
 51:			tResponseString = n.Message
 52:			Result = False
-53:		Catch e
+53:		Catch e As Exception
 54:			tResponseString = e.Message
 55:			Result = False
 		End Try
